@@ -32,3 +32,15 @@ build_c "$out/7-zip32.dll" 7-zip32/7-zip32.c
 build_c "$out/libclntsh.so" oci/oci.c "-lsqlite3"
 
 # SQL Server stand-in (stubs/tds): 127.0.0.1 port 14330, databases in stubs/build/tds-data
+if [ ! -f "$out/tds/tds.exe" ] || [ -n "$(find tds -maxdepth 1 -newer "$out/tds/tds.exe" \( -name '*.vb' -o -name '*.vbproj' \))" ]; then
+  dotnet build tds -o "$out/tds" -nologo -v q >/dev/null
+  if [ -f "$out/tds.pid" ]; then kill "$(cat "$out/tds.pid")" 2>/dev/null || true; sleep 1; fi
+fi
+mkdir -p "$out/tds-data"
+[ -f "$out/tds-data/lightbox.db" ] || : > "$out/tds-data/lightbox.db"
+tds_up() { (exec 3<>/dev/tcp/127.0.0.1/14330) 2>/dev/null; }
+if ! tds_up; then
+  setsid nohup mono "$out/tds/tds.exe" 14330 "$out/tds-data" >>"$out/tds.log" 2>&1 </dev/null &
+  echo $! > "$out/tds.pid"
+  for _ in $(seq 50); do tds_up && break; sleep 0.2; done
+fi
