@@ -14,8 +14,8 @@ Public Class LboxIni
 
 	Private Declare Auto Function WritePrivateProfileString Lib "Kernel32.dll" _
 	(ByVal lpAppName As String, _
-	 ByVal lpKeyName As String, _
-	 ByVal lpString As String, _
+	 <Runtime.InteropServices.MarshalAs(Runtime.InteropServices.UnmanagedType.LPTStr)> ByVal lpKeyName As String, _
+	 <Runtime.InteropServices.MarshalAs(Runtime.InteropServices.UnmanagedType.LPTStr)> ByVal lpString As String, _
 	 ByVal lpFileName As String) As Integer
 	Public Sub New(ByVal path As String)
 		Me.ini = path
