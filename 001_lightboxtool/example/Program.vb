@@ -1,5 +1,3 @@
-Imports lightbox.tool
-
 ''' <summary>
 ''' Lists an archive's entries with their dates: the user picks the archive, and the folder it
 ''' was in is kept in example.ini (next to the program) as the next start folder.

@@ -1,6 +1,3 @@
-Imports System.Windows.Forms
-Imports Xunit
-
 ''' <summary>
 ''' Drives Mono's dialogs under Xvfb. Mono's folder dialog finds only folders below the home
 ''' folder, so the test folder lives there.

@@ -1,7 +1,3 @@
-Imports System.IO
-Imports Xunit
-Imports lightbox.tool
-
 Public Class LboxIniTest
     Private Function NewIni() As LboxIni
         Dim dir As String = Path.Combine(Path.GetTempPath(), Path.GetRandomFileName())

@@ -1,6 +1,3 @@
-Imports Microsoft.Win32
-Imports Xunit
-
 ''' <summary>
 ''' Runs on Mono's own registry; each test makes its keys under a new test key and removes it.
 ''' </summary>

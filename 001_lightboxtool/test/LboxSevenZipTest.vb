@@ -1,8 +1,3 @@
-Imports System.IO
-Imports System.Text
-Imports Xunit
-Imports lightbox.tool
-
 Public Class LboxSevenZipTest
     <Fact>
     Public Sub MakeArchiveThenListEntriesWithDates()

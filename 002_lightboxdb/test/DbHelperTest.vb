@@ -1,8 +1,3 @@
-Imports System.IO
-Imports System.Collections.Generic
-Imports Xunit
-Imports lightbox.db
-
 Public Class DbHelperTest
     Private Function WriteSql(ByVal text As String) As String
         Dim path As String = IO.Path.GetTempFileName()

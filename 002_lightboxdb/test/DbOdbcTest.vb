@@ -1,6 +1,3 @@
-Imports Xunit
-Imports lightbox.db
-
 Public Class DbOdbcTest
     Private Function NewDb(ByVal pass As String) As DbInterface
         Return New DbOdbc("MariaDB Unicode", "localhost", "lightbox", "lightbox", pass)

@@ -1,6 +1,3 @@
-Imports Xunit
-Imports lightbox.db
-
 ' DbSql against the SQL Server stand-in (stubs/tds) started by stubs/setup.sh
 Public Class DbSqlTest
     Private Function NewDb(ByVal database As String) As DbInterface
