@@ -18,7 +18,7 @@ Public Class LboxRegLocal
 
 	Public Sub New(ByVal key As String)
 		subkey = key
-		regkey = Registry.LocalMachine.OpenSubKey(subkey, True)
+		regkey = Registry.LocalMachine.OpenSubKey(subkey, False)
 	End Sub
 End Class
 
@@ -35,7 +35,7 @@ Public Class LboxRegClass
 
 	Public Sub New(ByVal key As String)
 		subkey = key
-		regkey = Registry.ClassesRoot.OpenSubKey(subkey, True)
+		regkey = Registry.ClassesRoot.OpenSubKey(subkey, False)
 	End Sub
 
 	Public Function GetAll() As Dictionary(Of String, String)

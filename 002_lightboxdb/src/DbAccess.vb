@@ -59,6 +59,7 @@ Public Class DbAccess
     ''' </summary>
     Public Function Connect() As Boolean Implements DbInterface.Connect
         'Connection オブジェクトを作成
+        If Not myCon Is Nothing Then myCon.Close()
         myCon = New OleDbConnection()
         myCon.ConnectionString = myConnectString
 

@@ -60,6 +60,7 @@ Public Class DbOdbc
     ''' </summary>
     Public Function Connect() As Boolean Implements DbInterface.Connect
         'Connection オブジェクトを作成
+        If Not myCon Is Nothing Then myCon.Close()
         myCon = New OdbcConnection()
         myCon.ConnectionString = myConnectString
 

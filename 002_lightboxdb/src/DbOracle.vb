@@ -78,6 +78,7 @@ Public Class DbOracle
     ''' </summary>
     Public Function Connect() As Boolean Implements DbInterface.Connect
         'Connection オブジェクトを作成
+        If Not myCon Is Nothing Then myCon.Close()
         myCon = New OracleConnection()
         myCon.ConnectionString = myConnectString
 

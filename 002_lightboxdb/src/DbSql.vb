@@ -54,6 +54,7 @@ Public Class DbSql : Implements lightbox.db.DbInterface
     '-------------------------------------------------------------
     Function Connect() As Boolean Implements DbInterface.Connect
         ' コネクションの設定
+        If myCon IsNot Nothing Then myCon.Close()
         myCon = New SqlConnection
         myCon.ConnectionString = myConnectString
         ' コネクションのオープン
@@ -128,6 +129,11 @@ Public Class DbSql : Implements lightbox.db.DbInterface
     '-------------------------------------------------------------
     Public Function Execute(ByVal SQL As String) As Integer Implements DbInterface.Execute
         _SqlString = SQL
+        If myReader IsNot Nothing Then
+            If Not myReader.IsClosed Then
+                myReader.Close()
+            End If
+        End If
         Dim executeCommand As SqlCommand = New SqlCommand
         executeCommand.CommandText = SQL
         executeCommand.Connection = myCon

@@ -39,6 +39,7 @@ Public Class PLSQL
 
     Function Connect() As Boolean
         ' コネクションの設定
+        If Not myCon Is Nothing Then myCon.Close()
         myCon = New OracleConnection
         myCon.ConnectionString = myConnectString
         ' コネクションのオープン
@@ -60,6 +61,7 @@ Public Class PLSQL
         _myError = ""
         _SqlString = PLSQL
         Flg = True
+        myCommand.Parameters.Clear()
         myCommand.CommandType = CommandType.Text
         myCommand.CommandText = PLSQL
         myCommand.Connection = myCon
@@ -77,6 +79,7 @@ Public Class PLSQL
         _myError = ""
         _SqlString = "BEGIN DBMS_OUTPUT.ENABLE(); END;"
         Flg = True
+        myCommand.Parameters.Clear()
         myCommand.CommandType = CommandType.Text
         myCommand.CommandText = _SqlString
         myCommand.Connection = myCon

@@ -26,6 +26,7 @@ Public Class DbSqlTest
         Assert.False(db.Read())
 
         Assert.True(db.QueryAndRead("SELECT name FROM sqlserver_t WHERE id = 11"))
+        Assert.Equal(1, db.Execute("DELETE FROM sqlserver_t WHERE id = 12"))
         Assert.False(db.QueryAndRead("SELECT name FROM sqlserver_t WHERE id = 99"))
         db.Close()
         Assert.False(db.Read())

@@ -23,6 +23,9 @@ Public Class PLSQLTest
         Assert.True(pl.CallProc(), pl.myError)
         Assert.True(pl.Start_DBMS_OUTPUT(100), pl.myError)
         Assert.Equal("Hello, あい", pl.Get_DBMS_OUTPUT())
+        Assert.True(pl.Build("BEGIN NULL; END;"), pl.myError)
+        Assert.True(pl.Start_DBMS_OUTPUT(100), pl.myError)
+        Assert.True(pl.Enable_DBMS_OUTPUT(), pl.myError)
 
         Assert.False(pl.Build("BEGIN DBMS_OUTPUT.PUT_LINE('x' END;"))
         Assert.Contains("PLS-", pl.myError)

@@ -238,6 +238,9 @@ int OCIStmtPrepare(H *s, H *e, const char *t, unsigned len, unsigned lang, unsig
 int OCIBindByName(H *s, Bind **bp, H *e, const char *name, int nl, unsigned char *v, int sz, uint16_t dty,
                   short *ind, void *al, void *rc, unsigned ma, void *cu, unsigned mode) {
   if (*name == ':') name++;
+  size_t l = strlen(name); const char *q = s->sql;
+  while ((q = strchr(q, ':')) && (strncasecmp(++q, name, l) || isalnum((unsigned char)q[l]) || q[l] == '_'));
+  if (!q) return err(e, 1036, "illegal variable name/number"); /* no :name in the statement */
   Bind *b = find(s->b, s->nb, name);
   if (!b) {
     if (s->nb == 32) return err(e, 1036, "illegal variable name/number");
