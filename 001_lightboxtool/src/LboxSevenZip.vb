@@ -67,8 +67,8 @@ Public Class LboxSevenZip
 	''' </summary>
 	Public Sub ConvDateTime(ByVal target As INDIVIDUALINFO)
 		If hModule <> IntPtr.Zero Then
-			Me.DosDateTimeToFileTime(target.wDate, target.wTime, ft)
-			Me.FileTimeToSystemTime(ft, st)
+			DosDateTimeToFileTime(target.wDate, target.wTime, ft)
+			FileTimeToSystemTime(ft, st)
 		End If
 	End Sub
 
