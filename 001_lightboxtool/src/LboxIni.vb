@@ -31,9 +31,6 @@ Public Class LboxIni
 		GetValue = sb.ToString()
 	End Function
 	Public Sub SetValue(ByVal Section As String, ByVal Entry As String, ByVal Value As String)
-		Dim sb As New System.Text.StringBuilder(512)
-
-
 		' Passing Nothing as Value deletes the key, and Nothing as Entry deletes the whole
 		' section.
 		WritePrivateProfileString(Section, Entry, Value, ini)
