@@ -317,7 +317,6 @@ Public Class DbOracle
     ''' GetOrdinal throws for a name that is not in the result.
     ''' </summary>
     Public Function IsNull(ByVal ColumnName As String) As Boolean
-        Dim ret As String = ""
         Dim index As Integer = 0
         index = myReader.GetOrdinal(ColumnName)
         Return myReader.IsDBNull(index)
@@ -328,9 +327,7 @@ Public Class DbOracle
     End Function
 
     Public Function GetName(ByVal ColumnIndex As Integer) As String
-        Dim ret As String = ""
-        ret = myReader.GetName(ColumnIndex)
-        Return ret
+        Return myReader.GetName(ColumnIndex)
     End Function
 
     ''' <summary>
